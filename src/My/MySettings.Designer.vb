@@ -44,4 +44,13 @@ Namespace My
             End Get
         End Property
     End Class
+    
+    Friend Module MySettingsProperty
+        
+        Friend ReadOnly Property Settings() As Global.B_Alertuninstall.My.MySettings
+            Get
+                Return Global.B_Alertuninstall.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
