@@ -52,7 +52,7 @@ Public Class UninstallTests
         Program = Process.Start(info)
     End Sub
 
-    ' Waits up to 30 seconds for a visible window of this name; returns its id, or "".
+    ' Waits up to 30 seconds (1 when wait is False) for a visible window of this name; returns its id, or "".
     Private Shared Function FindWindow(name As String, Optional wait As Boolean = True) As String
         Dim info As New ProcessStartInfo("timeout", If(wait, "30 xdotool search --sync", "1 xdotool search") & " --onlyvisible --name ""^" & name & "$""")
         info.RedirectStandardOutput = True
