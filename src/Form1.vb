@@ -10,7 +10,7 @@ Public Class Form1
         Try
             ' OkCancel plus AbortRetryIgnore adds up to the YesNoCancel style, so the box shows
             ' Yes, No and Cancel, and only Yes goes on. An exception in any later step skips the
-            ' rest, including the closing message.
+            ' rest, including the closing message, and is shown in the label.
             If MsgBox("Weet U zeker, dat u B-Alert wilt verwijderen?", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.AbortRetryIgnore, "Verwijderen") = MsgBoxResult.Yes Then
                 Dim nieuwdirectory As New FolderBrowserDialog
                 With nieuwdirectory
@@ -19,6 +19,9 @@ Public Class Form1
 
                     If .ShowDialog = Windows.Forms.DialogResult.OK Then
                         Me.mstrfolderwaarheen = .SelectedPath()
+                    Else
+                        Label1.Text = "Geen actie ondernomen"
+                        Exit Sub
                     End If
                 End With
 
@@ -57,13 +60,18 @@ Public Class Form1
                 Label1.Text = "Geen actie ondernomen"
             End If
         Catch ex As Exception
+            Label1.Text = ex.Message
         End Try
     End Sub
 
     Private Function BackUpMDBFiles(ByVal Filename As String) As Boolean
-        ' File.Copy does not overwrite, so an existing file of the same name throws and the
-        ' remaining copies are skipped.
-        System.IO.File.Copy(My.Application.Info.DirectoryPath & "\mdb\" & Filename, Me.mstrfolderwaarheen & "\mdb\" & Filename)
+        ' File.Copy does not overwrite, so an existing file of the same name throws; the error
+        ' is shown in the label and the remaining copies still run.
+        Try
+            System.IO.File.Copy(My.Application.Info.DirectoryPath & "\mdb\" & Filename, Me.mstrfolderwaarheen & "\mdb\" & Filename)
+        Catch ex As Exception
+            Label1.Text = ex.Message
+        End Try
     End Function
 
 

@@ -81,13 +81,19 @@ Public Class UninstallTests
         Return Directory.GetFiles(SharedData).Concat(Directory.GetFiles(App, "*", SearchOption.AllDirectories)).Order().ToArray()
     End Function
 
+    ' Yes then Cancel declines in the folder dialog.
     <Theory>
     <InlineData("No")>
     <InlineData("Cancel")>
+    <InlineData("Yes")>
     Public Sub DeclineChangesNothing(answer As String)
         Dim before = Files()
         Start()
         Click(answer)
+        If answer = "Yes" Then
+            Assert.NotEqual("", FindWindow("Browse For Folder"))
+            Click("Cancel")
+        End If
         Assert.NotEqual("", FindWindow("Geen actie ondernomen"))
         Assert.Equal(before, Files())
         Assert.False(Directory.Exists(Path.Combine(Home, "mdb")))
@@ -111,16 +117,18 @@ Public Class UninstallTests
     End Sub
 
     <Fact>
-    Public Sub CopyOntoAnExistingFileStopsTheRest()
+    Public Sub CopyOntoAnExistingFileIsShownAndTheRestGoOn()
         Directory.CreateDirectory(Path.Combine(Home, "mdb"))
         File.WriteAllText(Path.Combine(Home, "mdb", "caller.mdb"), "old")
         StartAndPickHome()
-        Assert.NotEqual("", FindWindow("Van de access-bestanden.*"))
-        Assert.Equal("", FindWindow("BAlertuninstall", False))
-        Assert.Equal("Adressen.mdb", File.ReadAllText(Path.Combine(Home, "mdb", "Adressen.mdb")))
+        Assert.NotEqual("", FindWindow("BAlertuninstall"))
+        Click("OK")
+        Assert.NotEqual("", FindWindow(".*caller\.mdb.*"))
+        Assert.Equal("", FindWindow("Van de access-bestanden.*", False))
         Assert.Equal("old", File.ReadAllText(Path.Combine(Home, "mdb", "caller.mdb")))
-        Assert.False(File.Exists(Path.Combine(Home, "mdb", "CallerDB.mdb")))
-        Assert.False(File.Exists(Path.Combine(Home, "mdb", "mdbAccess.mdb")))
+        For Each name In MdbNames.Except({"caller.mdb"})
+            Assert.Equal(name, File.ReadAllText(Path.Combine(Home, "mdb", name)))
+        Next
         Assert.Equal({"keep.txt"}, Directory.GetFiles(SharedData).Select(AddressOf Path.GetFileName))
     End Sub
 End Class
