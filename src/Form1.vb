@@ -8,10 +8,9 @@ Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
-            ' OkCancel plus AbortRetryIgnore adds up to the YesNoCancel style, so the box shows
-            ' Yes, No and Cancel, and only Yes goes on. An exception in any later step skips the
-            ' rest, including the closing message, and is shown in the label.
-            If MsgBox("Weet U zeker, dat u B-Alert wilt verwijderen?", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical + MsgBoxStyle.AbortRetryIgnore, "Verwijderen") = MsgBoxResult.Yes Then
+            ' The box shows Yes, No and Cancel, and only Yes goes on. An exception in any later
+            ' step skips the rest, including the closing message, and is shown in the label.
+            If MsgBox("Weet U zeker, dat u B-Alert wilt verwijderen?", MsgBoxStyle.YesNoCancel + MsgBoxStyle.Critical, "Verwijderen") = MsgBoxResult.Yes Then
                 Dim nieuwdirectory As New FolderBrowserDialog
                 With nieuwdirectory
                     .RootFolder = Environment.SpecialFolder.Desktop
